@@ -132,9 +132,9 @@ Public Class XNETDll
         Dim TZOffSecs As Integer = CInt(tz.GetUtcOffset(D_T).TotalSeconds)
         ' The date and time fields are joined, and the first 12 characters give yyyyMMddHHmm.
         TransLineUnixTimeTxChartTZ = (Data(0) & Data(1)).Substring(0, 12)
-        FichTstamp = DB.db.Dat2Ts(CULng(TransLineUnixTimeTxChartTZ.ToString))
-        NewTs = DB.db.Dat2Ts(CULng(TransLineUnixTimeTxChartTZ.ToString)) + TZOffSecs
-        Rectz = DB.db.Ts2Dat(NewTs)
+        FichTstamp = Dat2Ts(CULng(TransLineUnixTimeTxChartTZ.ToString))
+        NewTs = Dat2Ts(CULng(TransLineUnixTimeTxChartTZ.ToString)) + TZOffSecs
+        Rectz = TS2Dat(NewTs)
 
         ' The database already holds the last record of the file or a newer one, so nothing is
         ' loaded. Timer2 was stopped above and is restarted here.
@@ -166,11 +166,11 @@ Public Class XNETDll
                 Next
                 DataRecord.recdate = CULng((Val_Record(0) & Val_Record(1)).Substring(0, 12))
 
-                DataRecord.packedTime = DB.db.Dat2Ts(CULng(DataRecord.recdate.ToString))
+                DataRecord.packedTime = Dat2Ts(CULng(DataRecord.recdate.ToString))
 
                 'Traitement TimeZone
                 Dim TransLineUnixTime As ULong
-                TransLineUnixTime = DB.db.Dat2Ts(CULng(DataRecord.recdate.ToString)) + TZOffSecs
+                TransLineUnixTime = Dat2Ts(CULng(DataRecord.recdate.ToString)) + TZOffSecs
                 DataRecord.recdateTZ = TS2Dat(TransLineUnixTime)
                 'End Traitement TimeZone
 
