@@ -42,7 +42,7 @@ Public Class XNETDll
         Return CULng(DateAndTime.DateDiff("s", Epoque, INIT))
     End Function
     ''' <summary>
-    ''' This retries until the copy succeeds. DoEvents between tries keeps the window responsive.
+    ''' One try per tick of Timer2: a failure is logged, and the next tick tries again.
     ''' </summary>
     Private Shared Sub copy_Fichier()
         Dim honor As Boolean = True
@@ -55,6 +55,8 @@ Public Class XNETDll
                 honor = False
             Catch ex As Exception
                 Dim a As String = "ff"
+                formexe.log(Now & " " & NomFich & " : " & ex.Message)
+                honor = False
             End Try
             Application.DoEvents()
         End While
@@ -82,8 +84,8 @@ Public Class XNETDll
             ' stopped yet at this point.
             If FDate = OldFDate Then Exit Sub
             OldFDate = FDate
-            ' Timer2 is stopped while records are loaded. The exits at 91, 124 and 228 start it
-            ' again.
+            ' Timer2 is stopped while records are loaded. The exits below start it again, except
+            ' those that keep LigneNr.
             formexe.Timer2.Stop()
             FS_in = New System.IO.FileStream(METEO_COPY, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
             Dim reader As System.IO.StreamReader = New System.IO.StreamReader(FS_in)
@@ -110,6 +112,10 @@ Public Class XNETDll
         ' Splitting on vbCrLf leaves an empty last element when the file ends with a line break.
         ' Reading stops at i - 2, so the last two elements are never used as records.
         i = UBound(NLine)
+        Dim NewTs, TransLineUnixTimeTxChartTZ, Rectz, FichTstamp As ULong
+        ' Without a readable last record (empty file, one line, header), nothing is loaded and
+        ' Timer2 starts again.
+        Try
         ' On teste SI !
         Record = NLine(i - 2)
         Dim Data() As String
@@ -118,23 +124,25 @@ Public Class XNETDll
         'Ds un historic, date et heure sont en Fuseau horaire UT (GMT)
 
         'Date sans heure
-        Dim NewTs, TransLineUnixTimeTxChartTZ, Rectz, FichTstamp As ULong
 
-        ' The UTC offset is taken once, at the first day of the month of the last record. That one
-        ' offset is then applied to every record loaded in this run.
+        ' The UTC offset at the first day of the month of the last record.
         Dim D_T As New Date(Data(0).Trim.Substring(0, 4), Data(0).Substring(4, 2), 1, 0, 0, 0)
 
         Dim tz As TimeZone = TimeZone.CurrentTimeZone
         Dim D_Decal As TimeSpan = tz.GetUtcOffset(D_T)
 
-        ' This is the offset in seconds, for example 3600 for UTC+1. It is added to each record's
-        ' timestamp to build recdateTZ.
+        ' This is the offset in seconds, for example 3600 for UTC+1.
         Dim TZOffSecs As Integer = CInt(tz.GetUtcOffset(D_T).TotalSeconds)
         ' The date and time fields are joined, and the first 12 characters give yyyyMMddHHmm.
         TransLineUnixTimeTxChartTZ = (Data(0) & Data(1)).Substring(0, 12)
         FichTstamp = Dat2Ts(CULng(TransLineUnixTimeTxChartTZ.ToString))
         NewTs = Dat2Ts(CULng(TransLineUnixTimeTxChartTZ.ToString)) + TZOffSecs
         Rectz = TS2Dat(NewTs)
+        Catch ex As Exception
+            formexe.log(Now & " " & NomFich & " : " & ex.Message)
+            formexe.Timer2.Start()
+            Exit Sub
+        End Try
 
         ' The database already holds the last record of the file or a newer one, so nothing is
         ' loaded. Timer2 was stopped above and is restarted here.
@@ -170,8 +178,8 @@ Public Class XNETDll
 
                 'Traitement TimeZone
                 Dim TransLineUnixTime As ULong
-                TransLineUnixTime = Dat2Ts(CULng(DataRecord.recdate.ToString)) + TZOffSecs
-                DataRecord.recdateTZ = TS2Dat(TransLineUnixTime)
+                TransLineUnixTime = Dat2Ts(CULng(DataRecord.recdate.ToString))
+                DataRecord.recdateTZ = Ts2DatTZ(TransLineUnixTime)
                 'End Traitement TimeZone
 
                 If DB.db.LastDBTstamp < FichTstamp Then
@@ -211,7 +219,7 @@ Public Class XNETDll
                             DataRecord.ch3temperature = Val_Record(26)
                             DataRecord.ch3humidity = Val_Record(27)
                         Catch ex As Exception
-                            Exit Sub
+                            Throw
                         End Try
 
                         ' Rain comes from the running total. A zero total keeps the previous
@@ -254,8 +262,8 @@ Public Class XNETDll
                     End If
                 End If
 
-            Catch ex As FileIO.MalformedLineException
-                MsgBox("Line " & ex.Message & "is not valid and will be skipped.")
+            Catch ex As Exception
+                formexe.log(Now & " Line " & j & " is not valid and will be skipped: " & ex.Message)
                 If DB.db.running = False Then formexe.LigneNr = j : Exit Sub
             End Try
         Next

@@ -24,9 +24,11 @@ Public Class XNETTests
 
     <Fact>
     Sub Charge_Historique()
-        Dim f = Prepare(Ligne("1000", "5.3", "2.5", "12.3") & Ligne("1005", "7.1", "3", "12.9") & Ligne("1010", "4", "3", "N/A"))
+        ' En-tête et valeur illisible : lignes sautées, la suite est chargée et Timer2 repart
+        Dim f = Prepare("Date;Heure" & vbCrLf & Ligne("1000", "5.3", "2.5", "12.3") & Ligne("1002", "abc", "3", "12.5") & Ligne("1005", "7.1", "3", "12.9") & Ligne("1010", "4", "3", "N/A"))
         XNETDll.Lit_Fichier()
         Assert.Equal(2L, Q("SELECT COUNT(*) FROM archive"))
+        Assert.True(XNET2SQL.My.MyProject.Forms.formexe.Timer2.Enabled)
         Assert.Equal("255,0,9,202612151000,202612151100", Q("SELECT CONCAT_WS(',', archiveInterval, rain, windSpeed, recdate, recdateTZ) FROM archive ORDER BY packedTime LIMIT 1"))
         Assert.Equal("5,0.6", Q("SELECT CONCAT_WS(',', archiveInterval, rain) FROM archive ORDER BY packedTime LIMIT 1, 1"))
         Assert.Equal("5.3,7.1", Q("SELECT CONCAT_WS(',', tmin, tmax) FROM minmax WHERE jour = '20261215'"))
@@ -50,6 +52,14 @@ Public Class XNETTests
         DB.db.running = False
         XNETDll.Lit_Fichier()
         Assert.Equal(0L, Q("SELECT COUNT(*) FROM archive"))
+        ' Historique absent : un essai de copie, pas de boucle sans fin
+        DB.db.running = True
+        XNETDll.NomFich &= ".absent"
+        Assert.True(Task.Run(AddressOf XNETDll.Lit_Fichier).Wait(10000))
+        ' Une seule ligne : rien à charger, Timer2 repart
+        Prepare(Ligne("1000", "5.3", "2.5", "12.3"))
+        XNETDll.Lit_Fichier()
+        Assert.True(XNET2SQL.My.MyProject.Forms.formexe.Timer2.Enabled)
     End Sub
 
     <Fact>
