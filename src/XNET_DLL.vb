@@ -45,18 +45,17 @@ Public Class XNETDll
     ''' One try per tick of Timer2: a failure is logged, and the next tick tries again.
     ''' </summary>
     Private Shared Sub copy_Fichier()
-        Dim honor As Boolean = True
-        While honor = True
+        Dim retry As Boolean = True
+        While retry = True
             Try
                 If My.Computer.FileSystem.FileExists(METEO_COPY) Then
                     Kill(METEO_COPY)
                 End If
                 My.Computer.FileSystem.CopyFile(NomFich, METEO_COPY, True)
-                honor = False
+                retry = False
             Catch ex As Exception
-                Dim a As String = "ff"
                 formexe.log(Now & " " & NomFich & " : " & ex.Message)
-                honor = False
+                retry = False
             End Try
             Application.DoEvents()
         End While
