@@ -111,7 +111,7 @@ Public Class XNETDll
         ' Splitting on vbCrLf leaves an empty last element when the file ends with a line break.
         ' Reading stops at i - 2, so the last two elements are never used as records.
         i = UBound(NLine)
-        Dim NewTs, TransLineUnixTimeTxChartTZ, Rectz, FichTstamp As ULong
+        Dim FichRecdate, FichTstamp As ULong
         ' Without a readable last record (empty file, one line, header), nothing is loaded and
         ' Timer2 starts again.
         Try
@@ -119,24 +119,11 @@ Public Class XNETDll
         Record = NLine(i - 2)
         Dim Data() As String
         Data = Split(Record, Sep)
-        'On cherche la TZ du dernier enrgt chargé :
         'Ds un historic, date et heure sont en Fuseau horaire UT (GMT)
 
-        'Date sans heure
-
-        ' The UTC offset at the first day of the month of the last record.
-        Dim D_T As New Date(Data(0).Trim.Substring(0, 4), Data(0).Substring(4, 2), 1, 0, 0, 0)
-
-        Dim tz As TimeZone = TimeZone.CurrentTimeZone
-        Dim D_Decal As TimeSpan = tz.GetUtcOffset(D_T)
-
-        ' This is the offset in seconds, for example 3600 for UTC+1.
-        Dim TZOffSecs As Integer = CInt(tz.GetUtcOffset(D_T).TotalSeconds)
         ' The date and time fields are joined, and the first 12 characters give yyyyMMddHHmm.
-        TransLineUnixTimeTxChartTZ = (Data(0) & Data(1)).Substring(0, 12)
-        FichTstamp = Dat2Ts(CULng(TransLineUnixTimeTxChartTZ.ToString))
-        NewTs = Dat2Ts(CULng(TransLineUnixTimeTxChartTZ.ToString)) + TZOffSecs
-        Rectz = TS2Dat(NewTs)
+        FichRecdate = (Data(0) & Data(1)).Substring(0, 12)
+        FichTstamp = Dat2Ts(FichRecdate)
         Catch ex As Exception
             formexe.log(Now & " " & NomFich & " : " & ex.Message)
             formexe.Timer2.Start()
