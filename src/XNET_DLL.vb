@@ -160,12 +160,10 @@ Public Class XNETDll
                 Next
                 DataRecord.recdate = CULng((Val_Record(0) & Val_Record(1)).Substring(0, 12))
 
-                DataRecord.packedTime = Dat2Ts(CULng(DataRecord.recdate.ToString))
+                DataRecord.packedTime = Dat2Ts(DataRecord.recdate)
 
                 'Traitement TimeZone
-                Dim TransLineUnixTime As ULong
-                TransLineUnixTime = Dat2Ts(CULng(DataRecord.recdate.ToString))
-                DataRecord.recdateTZ = Ts2DatTZ(TransLineUnixTime)
+                DataRecord.recdateTZ = Ts2DatTZ(DataRecord.packedTime)
                 'End Traitement TimeZone
 
                 If DB.db.LastDBTstamp < FichTstamp Then
