@@ -15,12 +15,8 @@ Public Class XNETDll
     Public Shared Function Dat2Ts(ByRef Recdate As String) As ULong
         Dim Epoque As Date = New System.DateTime(1970, 1, 1, 0, 0, 0)
         Dim d_Date As New DateTime
-        Dim i_Time As Double
-        Dim tz As TimeZone = TimeZone.CurrentTimeZone
-        'Time zone   
         d_Date = New DateTime(Recdate.Substring(0, 4), Recdate.Substring(4, 2), Recdate.Substring(6, 2), Recdate.Substring(8, 2), Recdate.Substring(10, 2), 0)
-        i_Time = CULng(DateAndTime.DateDiff("s", Epoque, d_Date))
-        Return CULng(i_Time)
+        Return CULng(DateAndTime.DateDiff("s", Epoque, d_Date))
     End Function
     ''' <summary>
     ''' The timestamp is taken as UTC and formatted as local time in yyyyMMddHHmm.
